@@ -1,4 +1,3 @@
-using Elixir.Services.Contracts;
 using Jade.Services;
 using Microsoft.VisualBasic.CompilerServices;
 using ProspectDirector.Web;

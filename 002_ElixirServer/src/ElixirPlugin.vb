@@ -23,4 +23,13 @@ Friend NotInheritable Class ElixirPlugin
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Sets up the plug-in's data with its embedded schema script, which leaves what is already
+    ''' there as it is: entity types, extensions and their tables, and selection lists.
+    ''' </summary>
+    Private Sub InitPluginData()
+        Dim script As String = Jade.Core.Internals.ResourceLoader.GetContent(GetType(ElixirPlugin), "schema.sql")
+        Jade.Data.CurrentSession.CreateSQLQuery(script, False).ExecuteUpdate()
+    End Sub
+
 End Class

@@ -28,4 +28,28 @@ Friend Module ElixirServer
         Return oItem.CustomId.ToLower()
     End Function
 
+    ''' <summary>
+    ''' Returns the id of the selection list item with this CustomId in the list of the entity
+    ''' type's column, or Nothing when there is none; the inverse of GetListItemCustomID.
+    ''' </summary>
+    Friend Function GetListItemID(entityType As String, column As String, customID As String) As Integer?
+        Dim hql As String = <![CDATA[
+SELECT TOP 1 item.[SelectionListItemID]
+FROM [dbo].[SelectionListItem] AS item
+JOIN [dbo].[SelectionList] AS list ON list.[SelectionListID] = item.[SelectionListID]
+JOIN [dbo].[Entity_Type] AS et ON et.[EntityTypeID] = list.[EntityTypeID]
+WHERE et.[CustomID] = :type
+AND list.[ColumnID] = :column
+AND item.[CustomID] = :item
+ORDER BY item.[SelectionListItemID]
+]]>.Value
+        Dim qRef As NHibernate.ISQLQuery = Jade.Data.CurrentSession.CreateSQLQuery(hql, False)
+        qRef.SetString("type", entityType)
+        qRef.SetString("column", column)
+        qRef.SetString("item", customID)
+        Dim value As Object = qRef.UniqueResult()
+        If value Is Nothing Then Return Nothing
+        Return CInt(value)
+    End Function
+
 End Module

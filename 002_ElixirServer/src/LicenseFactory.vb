@@ -5,7 +5,7 @@ Imports Jade.Core.Internals
 Imports Jade.Core.Security
 Imports Jade.Logging
 
-Imports Ex = LorroZa.Core
+Imports Ex = ProspectDirector.Core
 
 ''' <summary>
 ''' Generates Elixir-managed licenses bound to a product and environment.

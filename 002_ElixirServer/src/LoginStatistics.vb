@@ -1,7 +1,7 @@
 Imports System.Data.SqlTypes
 
-Imports LorroZa.Core.Extensions.Objects
-Imports Ex = LorroZa.Core
+Imports ProspectDirector.Core.Extensions.Objects
+Imports Ex = ProspectDirector.Core
 
 ''' <summary>
 ''' Represents login statistics reported by an Elixir Server.

@@ -2,8 +2,8 @@ Imports Jade.Data
 Imports Jade.Data.Entities
 Imports Jade.Logging
 
-Imports LorroZa.Core.Extensions.Objects
-Imports Ex = LorroZa.Core
+Imports ProspectDirector.Core.Extensions.Objects
+Imports Ex = ProspectDirector.Core
 
 ''' <summary>
 ''' Represents an Elixir Plugin.

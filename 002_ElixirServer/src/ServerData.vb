@@ -3,8 +3,8 @@ Imports NHibernate
 Imports Jade.Data
 Imports Jade.Data.Entities
 
-Imports LorroZa.Core
-Imports LorroZa.Core.Extensions.Objects
+Imports ProspectDirector.Core
+Imports ProspectDirector.Core.Extensions.Objects
 
 ''' <summary>
 ''' Represents an Elixir Server.

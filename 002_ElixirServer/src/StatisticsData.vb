@@ -1,8 +1,8 @@
 Imports Jade.Data.Entities
 
-Imports LorroZa.Core
-Imports LorroZa.Core.Extensions.Objects
-Imports Ex = LorroZa.Core
+Imports ProspectDirector.Core
+Imports ProspectDirector.Core.Extensions.Objects
+Imports Ex = ProspectDirector.Core
 
 ''' <summary>
 ''' Represents statistics reported by an Elixir Server.

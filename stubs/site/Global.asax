@@ -1,0 +1,1 @@
+<%@ Application Inherits="ProspectDirector.Web.HostApplication" Language="C#" %>
