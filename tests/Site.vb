@@ -25,7 +25,7 @@ Public NotInheritable Class Site
         Dim deadline As Date = Date.Now.AddMinutes(3)
         Do
             Try
-                If Http.GetAsync("Inquire").Result.StatusCode <> HttpStatusCode.BadGateway Then Exit Do
+                If Http.GetAsync("/").Result.StatusCode <> HttpStatusCode.BadGateway Then Exit Do
             Catch ex As AggregateException
             End Try
             If Date.Now > deadline Then Throw New TimeoutException("The site did not start.")
