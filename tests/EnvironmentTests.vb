@@ -4,7 +4,6 @@
 <Collection("site")>
 Public NotInheritable Class EnvironmentTests
 
-    Private Shared ReadOnly Crm As String = Site.Encode("CRM", "web01.acme.example", "sql01.acme.example")
     Private Shared ReadOnly Hr As String = Site.Encode("HR", "web01.acme.example", "sql01.acme.example")
 
     Private ReadOnly _Site As Site
@@ -29,7 +28,7 @@ Public NotInheritable Class EnvironmentTests
 
     <Fact>
     Public Sub ReserveCreatesEnvironmentAndItsServers()
-        AssertOK(_Site.Get("Reserve", Crm))
+        AssertOK(_Site.Get("Reserve", Site.Crm))
         Assert.Equal("Acme CRM|103|CRM|0|WEB01.ACME.EXAMPLE|SQL01.ACME.EXAMPLE", _Site.Sql(
             "SELECT e.Name, e.ParentID, x.DatabaseName, x.Released, w.FQDN, d.FQDN FROM ext.Environment AS x
              JOIN dbo.Entity AS e ON e.EntityID = x.EntityID
@@ -52,47 +51,47 @@ Public NotInheritable Class EnvironmentTests
     <Fact>
     Public Sub ReserveAtLimitAnswers6AndChangesNothing()
         _Site.Sql("UPDATE ext.ProductInstance SET EnvironmentMax = 1")
-        _Site.Get("Reserve", Crm)
+        _Site.Get("Reserve", Site.Crm)
         Assert.Equal("6", Site.ErrorCode(_Site.Get("Reserve", Hr)))
-        _Site.Get("Release", Crm)
+        _Site.Get("Release", Site.Crm)
         _Site.Get("Reserve", Hr)
-        Assert.Equal("6", Site.ErrorCode(_Site.Get("Reserve", Crm)))
+        Assert.Equal("6", Site.ErrorCode(_Site.Get("Reserve", Site.Crm)))
         Assert.Equal("CRM|1" & vbLf & "HR|0", _Site.Sql("SELECT DatabaseName, Released FROM ext.Environment ORDER BY DatabaseName"))
         Assert.Equal("1", Count())
     End Sub
 
     <Fact>
     Public Sub ReleaseLowersCountOnceAndReserveTakesEnvironmentBack()
-        _Site.Get("Reserve", Crm)
-        AssertOK(_Site.Get("Release", Crm))
-        AssertOK(_Site.Get("Release", Crm))
+        _Site.Get("Reserve", Site.Crm)
+        AssertOK(_Site.Get("Release", Site.Crm))
+        AssertOK(_Site.Get("Release", Site.Crm))
         AssertOK(_Site.Get("Release", Hr))
         Assert.Equal("1|0", _Site.Sql("SELECT Released, (SELECT EnvironmentCount FROM ext.ProductInstance) FROM ext.Environment"))
-        _Site.Get("Reserve", Crm)
+        _Site.Get("Reserve", Site.Crm)
         Assert.Equal("0|1", _Site.Sql("SELECT Released, (SELECT EnvironmentCount FROM ext.ProductInstance) FROM ext.Environment"))
     End Sub
 
     <Fact>
     Public Sub ReleaseNeverTakesCountBelowZero()
-        _Site.Get("Reserve", Crm)
+        _Site.Get("Reserve", Site.Crm)
         _Site.Sql("UPDATE ext.ProductInstance SET EnvironmentCount = 0")
-        _Site.Get("Release", Crm)
+        _Site.Get("Release", Site.Crm)
         Assert.Equal("0", Count())
     End Sub
 
     <Fact>
     Public Sub InquireAnswersTrueUntilConfirmedAndAgainAfterLicencesChange()
-        _Site.Get("Reserve", Crm)
-        Assert.Equal("True", Inquire(Crm))
-        Assert.Empty(Site.Result(_Site.Post("Confirm", Crm)).<Warnings>.<string>)
-        Assert.Equal("False", Inquire(Crm))
+        _Site.Get("Reserve", Site.Crm)
+        Assert.Equal("True", Inquire(Site.Crm))
+        Assert.Empty(Site.Result(_Site.Post("Confirm", Site.Crm)).<Warnings>.<string>)
+        Assert.Equal("False", Inquire(Site.Crm))
         _Site.Sql("UPDATE ext.ProductInstance SET LicensesUpdated = '2999-01-01 00:00:00'")
-        Assert.Equal("True", Inquire(Crm))
+        Assert.Equal("True", Inquire(Site.Crm))
     End Sub
 
     <Fact>
     Public Sub ConfirmOfUnknownEnvironmentAnswers7()
-        Assert.Equal("7", Site.ErrorCode(_Site.Post("Confirm", Crm)))
+        Assert.Equal("7", Site.ErrorCode(_Site.Post("Confirm", Site.Crm)))
     End Sub
 
     <Fact>

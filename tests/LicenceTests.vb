@@ -4,7 +4,6 @@
 <Collection("site")>
 Public NotInheritable Class LicenceTests
 
-    Private Shared ReadOnly Crm As String = Site.Encode("CRM", "web01.acme.example", "sql01.acme.example")
 
     Private ReadOnly _Site As Site
 
@@ -20,7 +19,7 @@ Public NotInheritable Class LicenceTests
 
     <Fact>
     Public Sub IssueSendsSignedLicencesOfCurrentTerms()
-        Dim result As XElement = Site.Result(_Site.Post("Issue", Crm))
+        Dim result As XElement = Site.Result(_Site.Post("Issue", Site.Crm))
         Dim sent As List(Of XElement) = Licences(result.<Content>.Value)
         Assert.Equal({"platform", "impex"}, sent.Select(Function(l) l.<product>.@id))
         Assert.All(sent, Sub(l) Assert.Equal("Signature", l.Elements().Last().Name.LocalName))
@@ -45,13 +44,13 @@ Public NotInheritable Class LicenceTests
         _Site.Sql("INSERT INTO dbo.Entity SELECT EntityID, EntityTypeID, 103, 'Old terms', 1 FROM (SELECT 106 AS EntityID UNION SELECT 107), dbo.Entity_Type WHERE CustomID = 'product.license';
                    INSERT INTO ext.ProductLicense (EntityID, RowID, LicenseType, [Current]) VALUES (106, 1, NULL, 1);
                    INSERT INTO ext.ProductLicense (EntityID, RowID, LicenseType, [Current]) SELECT 107, 1, LicenseType, 0 FROM ext.ProductLicense WHERE EntityID = 104;")
-        Assert.Equal(2, Licences(Site.Result(_Site.Post("Issue", Crm)).<Content>.Value).Count)
+        Assert.Equal(2, Licences(Site.Result(_Site.Post("Issue", Site.Crm)).<Content>.Value).Count)
     End Sub
 
     <Fact>
     Public Sub IssueAtLimitWarnsAndSendsNoLicences()
         _Site.Sql("UPDATE ext.ProductInstance SET EnvironmentCount = 3")
-        Dim result As XElement = Site.Result(_Site.Post("Issue", Crm))
+        Dim result As XElement = Site.Result(_Site.Post("Issue", Site.Crm))
         Assert.Equal({"Environment limit reached."}, result.<Warnings>.<string>.Select(Function(w) w.Value))
         Assert.Empty(Licences(result.<Content>.Value))
         Assert.Equal("0", _Site.Sql("SELECT count(*) FROM ext.Environment"))
@@ -59,7 +58,7 @@ Public NotInheritable Class LicenceTests
 
     <Fact>
     Public Sub GenerateDownloadsLicencesAsFile()
-        Dim response As HttpResponseMessage = _Site.Get("Generate", Crm)
+        Dim response As HttpResponseMessage = _Site.Get("Generate", Site.Crm)
         Assert.Equal(HttpStatusCode.OK, response.StatusCode)
         Assert.Equal("application/octet-stream", response.Content.Headers.ContentType.MediaType)
         Assert.Equal("licenses.licx", response.Content.Headers.ContentDisposition.FileName)
@@ -70,9 +69,9 @@ Public NotInheritable Class LicenceTests
 
     <Fact>
     Public Sub GenerateRefusesReleasedEnvironmentAndNewOneAtLimit()
-        _Site.Get("Reserve", Crm)
-        _Site.Get("Release", Crm)
-        Assert.Equal("8", Site.ErrorCode(_Site.Get("Generate", Crm)))
+        _Site.Get("Reserve", Site.Crm)
+        _Site.Get("Release", Site.Crm)
+        Assert.Equal("8", Site.ErrorCode(_Site.Get("Generate", Site.Crm)))
         _Site.Sql("UPDATE ext.ProductInstance SET EnvironmentCount = 3")
         Assert.Equal("6", Site.ErrorCode(_Site.Get("Generate", Site.Encode("HR", "web01.acme.example", "sql01.acme.example"))))
     End Sub

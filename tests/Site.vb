@@ -10,6 +10,9 @@ Public NotInheritable Class Site
 
     Private Shared ReadOnly Root As String = FindRoot()
 
+    ''' <summary>The sample instance's CRM environment, encoded.</summary>
+    Friend Shared ReadOnly Crm As String = Encode("CRM", "web01.acme.example", "sql01.acme.example")
+
     Private ReadOnly _Process As Process
     Friend ReadOnly Data As String = Path.Combine(Path.GetTempPath(), "elixir-tests-" & Guid.NewGuid().ToString("N"))
     Friend ReadOnly Http As HttpClient

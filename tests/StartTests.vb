@@ -20,7 +20,7 @@ Public NotInheritable Class StartTests
 
     <Fact>
     Public Sub InquireOfUnknownEnvironmentAnswersTrueWithWarning()
-        Dim result As XElement = Site.Result(_Site.Get("Inquire", Site.Encode("CRM", "web01.acme.example", "sql01.acme.example")))
+        Dim result As XElement = Site.Result(_Site.Get("Inquire", Site.Crm))
         Assert.Equal("True", result.<Content>.Value)
         Assert.Equal({"Environment not found."}, result.<Warnings>.<string>.Select(Function(w) w.Value))
     End Sub

@@ -4,7 +4,6 @@
 <Collection("site")>
 Public NotInheritable Class StatisticsTests
 
-    Private Shared ReadOnly Crm As String = Site.Encode("CRM", "web01.acme.example", "sql01.acme.example")
 
     Private ReadOnly _Site As Site
 
@@ -41,7 +40,7 @@ Public NotInheritable Class StatisticsTests
 
     <Fact>
     Public Sub StatisticsAreStoredForReservedEnvironment()
-        _Site.Get("Reserve", Crm)
+        _Site.Get("Reserve", Site.Crm)
         Assert.Empty(Site.Result(_Site.Post("Statistics", Report("Mail 1.0"))).<Warnings>.<string>)
         Assert.Equal("Acme CRM Live|6.2.0.80|https://crm.acme.example/|17179869184|16.0|12|1", _Site.Sql(
             "SELECT e.Name, s.PlatformVersion, s.ApplicationURL, s.ServerHostMemory, s.SQLServerVersion, s.FullUserCount,
@@ -52,7 +51,7 @@ Public NotInheritable Class StatisticsTests
 
     <Fact>
     Public Sub NextReportBringsPluginsInLineAndAddsLogins()
-        _Site.Get("Reserve", Crm)
+        _Site.Get("Reserve", Site.Crm)
         _Site.Post("Statistics", Report("Mail 1.0", "Jobs 2.1", "Fax 1.0"))
         _Site.Post("Statistics", Report("mail 1.1", "Jobs 2.1", "Sms 3.0"))
         Assert.Equal("Jobs|2.1" & vbLf & "Mail|1.1" & vbLf & "Sms|3.0", _Site.Sql("SELECT Name, Version FROM ext.PluginStatistics ORDER BY Name"))
@@ -62,8 +61,8 @@ Public NotInheritable Class StatisticsTests
     <Fact>
     Public Sub UnknownOrReleasedEnvironmentGetsOnlyWarning()
         Assert.Equal({"Environment not found."}, Site.Result(_Site.Post("Statistics", Report("Mail 1.0"))).<Warnings>.<string>.Select(Function(w) w.Value))
-        _Site.Get("Reserve", Crm)
-        _Site.Get("Release", Crm)
+        _Site.Get("Reserve", Site.Crm)
+        _Site.Get("Release", Site.Crm)
         Assert.Equal({"Environment has been released."}, Site.Result(_Site.Post("Statistics", Report("Mail 1.0"))).<Warnings>.<string>.Select(Function(w) w.Value))
         Assert.Equal("000", Stored())
     End Sub
