@@ -24,17 +24,23 @@ Public NotInheritable Class Site
         start.Environment("ELIXIR_PORT") = port.ToString()
         start.Environment("ELIXIR_DATA") = Data
         _Process = Process.Start(start)
-        ' nginx answers 502 until Mono listens; the first answer of the site has started it.
-        Dim deadline As Date = Date.Now.AddMinutes(3)
-        Do
-            Try
-                If Http.GetAsync("/").Result.StatusCode <> HttpStatusCode.BadGateway Then Exit Do
-            Catch ex As AggregateException
-            End Try
-            If Date.Now > deadline Then Throw New TimeoutException("The site did not start.")
-            Threading.Thread.Sleep(500)
-        Loop
-        Run(Path.Combine(Root, "stubs", "load-sample"))
+        ' A fixture that fails to start is not disposed by xunit: the site is stopped here.
+        Try
+            ' nginx answers 502 until Mono listens; the first answer of the site has started it.
+            Dim deadline As Date = Date.Now.AddMinutes(3)
+            Do
+                Try
+                    If Http.GetAsync("/").Result.StatusCode <> HttpStatusCode.BadGateway Then Exit Do
+                Catch ex As AggregateException
+                End Try
+                If Date.Now > deadline Then Throw New TimeoutException("The site did not start.")
+                Threading.Thread.Sleep(500)
+            Loop
+            Run(Path.Combine(Root, "stubs", "load-sample"))
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>Takes the sample data back to how it was loaded.</summary>
