@@ -60,8 +60,7 @@ namespace ProspectDirector.Core.Extensions.Objects
     /// written when the session is flushed.</summary>
     public sealed class ObjectSession
     {
-        private static readonly ConcurrentDictionary<Type, (string Extension, List<(PropertyInfo Property, string Name)> Columns)> Maps =
-            new ConcurrentDictionary<Type, (string, List<(PropertyInfo, string)>)>();
+        private static readonly ConcurrentDictionary<Type, Map> Maps = new ConcurrentDictionary<Type, Map>();
 
         private readonly List<Action> _Pending = new List<Action>();
 
@@ -84,10 +83,9 @@ namespace ProspectDirector.Core.Extensions.Objects
             var value = (T)Activator.CreateInstance(typeof(T), true);
             for (var i = 0; row != null && i < map.Columns.Count; i++)
             {
-                var property = map.Columns[i].Property;
-                var type = Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType;
+                var column = map.Columns[i];
                 if (row[i + 1] != null)
-                    property.SetValue(value, Convert.ChangeType(row[i + 1], type, CultureInfo.InvariantCulture));
+                    column.Property.SetValue(value, Convert.ChangeType(row[i + 1], column.Type, CultureInfo.InvariantCulture));
             }
             return value;
         }
@@ -132,24 +130,33 @@ namespace ProspectDirector.Core.Extensions.Objects
             return query;
         }
 
-        private static IQuery Values(IQuery query, (string Extension, List<(PropertyInfo Property, string Name)> Columns) map, object value, int entityId, int rowId)
+        private static IQuery Values(IQuery query, Map map, object value, int entityId, int rowId)
         {
             for (var i = 0; i < map.Columns.Count; i++)
             {
-                var property = map.Columns[i].Property;
-                var type = Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType;
-                query.SetParameter("p" + i, property.GetValue(value), NHibernateUtil.GuessType(type));
+                var column = map.Columns[i];
+                query.SetParameter("p" + i, column.Property.GetValue(value), NHibernateUtil.GuessType(column.Type));
             }
             return Where(query, entityId, rowId);
         }
 
-        private static (string Extension, List<(PropertyInfo Property, string Name)> Columns) MapOf(Type type) =>
-            Maps.GetOrAdd(type, t =>
+        private static Map MapOf(Type type) => Maps.GetOrAdd(type, t => new Map(t));
+
+        /// <summary>A type's extension and its columns: property, table column and value type.</summary>
+        private sealed class Map
+        {
+            public Map(Type type)
             {
-                var columns = t.GetProperties(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)
+                var columns = type.GetProperties(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)
                     .Select(p => (Property: p, Column: p.GetCustomAttribute<Column>()))
                     .Where(c => c.Column != null).ToList();
-                return (columns[0].Column.ExtensionId, columns.Select(c => (c.Property, c.Column.Name)).ToList());
-            });
+                Extension = columns[0].Column.ExtensionId;
+                Columns = columns.Select(c => (c.Property, c.Column.Name,
+                    Nullable.GetUnderlyingType(c.Property.PropertyType) ?? c.Property.PropertyType)).ToList();
+            }
+
+            public string Extension { get; }
+            public List<(PropertyInfo Property, string Name, Type Type)> Columns { get; }
+        }
     }
 }
