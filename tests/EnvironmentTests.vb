@@ -43,7 +43,7 @@ Public NotInheritable Class EnvironmentTests
     Public Sub ServersAreFoundByFqdnIgnoringCaseAndSplitAtFirstDot()
         AssertOK(_Site.Get("Reserve", Site.Encode("CRM", "app01.eu.acme.example", "APP01.eu.acme.example")))
         AssertOK(_Site.Get("Reserve", Site.Encode("HR", "APP01.EU.ACME.EXAMPLE", "db02")))
-        Assert.Equal("APP01|EU.ACME.EXAMPLE|APP01.EU.ACME.EXAMPLE" & vbLf & "db02||DB02", _Site.Sql(
+        Assert.Equal("APP01|EU.ACME.EXAMPLE|APP01.EU.ACME.EXAMPLE" & vbLf & "DB02||DB02", _Site.Sql(
             "SELECT e.Name, s.Domain, s.FQDN FROM ext.Server AS s JOIN dbo.Entity AS e ON e.EntityID = s.EntityID ORDER BY s.EntityID"))
         Assert.Equal("2", Count())
     End Sub

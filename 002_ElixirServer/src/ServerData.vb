@@ -48,11 +48,11 @@ Friend NotInheritable Class ServerData
     Dim host As String
     Dim domain As String
     Dim dot As Integer = fqdn.IndexOf("."c)
-    ' Without a dot, the whole name becomes the host, in lower case, and there is no domain.
+    ' Without a dot, the whole name becomes the host and there is no domain.
     ' "web01.corp.local" gives FQDN "WEB01.CORP.LOCAL", host "WEB01" and domain "CORP.LOCAL".
-    ' "web01" gives host "web01". Only the first dot splits.
+    ' "web01" gives host "WEB01". Only the first dot splits.
     If (dot < 0) Then
-      host = fqdn.ToLower()
+      host = fqdn
       domain = Nothing
     Else
       host = fqdn.Substring(0, dot)
