@@ -1,5 +1,4 @@
 using Jade.Services;
-using Microsoft.VisualBasic.CompilerServices;
 using ProspectDirector.Web;
 using System.Net;
 using System.Web.Mvc;
@@ -111,7 +110,7 @@ namespace Elixir.Web.Controllers
         /// </summary>
         private ActionResult BadRequest(ServiceError err)
         {
-            Response.AddHeader("error-code", Conversions.ToString(err.Code));
+            Response.AddHeader("error-code", err.Code.ToString());
             Response.AddHeader("error-message", err.Message);
             return new HttpStatusCodeResult(HttpStatusCode.BadRequest);
         }
