@@ -22,7 +22,7 @@ Namespace Services
 #Region "Methods"
 
         <SessionOperation>
-        Friend Function Generate(<NotLoggedAttribute> data As String) As ServiceResponse(Of ExportResponse) Implements ILicenseServerService.Generate
+        Friend Function Generate(<NotLogged> data As String) As ServiceResponse(Of ExportResponse) Implements ILicenseServerService.Generate
 
             ElixirServer.GetPlugin()
 
@@ -160,7 +160,7 @@ Namespace Services
         End Function
 
         <SessionOperation>
-        Friend Function Inquire(<NotLoggedAttribute> encoded As String) As ServiceResponse(Of String) Implements ILicenseServerService.Inquire
+        Friend Function Inquire(<NotLogged> encoded As String) As ServiceResponse(Of String) Implements ILicenseServerService.Inquire
 
             ElixirServer.GetPlugin()
 
@@ -198,7 +198,7 @@ Namespace Services
         End Function
 
         <SessionOperation>
-        Friend Function Issue(<NotLoggedAttribute> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Issue
+        Friend Function Issue(<NotLogged> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Issue
 
             ElixirServer.GetPlugin()
 
@@ -245,7 +245,7 @@ Namespace Services
         End Function
 
         <SessionOperation>
-        Friend Function Confirm(<NotLoggedAttribute> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Confirm
+        Friend Function Confirm(<NotLogged> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Confirm
 
             ElixirServer.GetPlugin()
 
@@ -280,7 +280,7 @@ Namespace Services
         End Function
 
         <SessionOperation>
-        Friend Function Statistics(<NotLoggedAttribute> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Statistics
+        Friend Function Statistics(<NotLogged> data As String) As ServiceResponse(Of String) Implements ILicenseServerService.Statistics
 
             ElixirServer.GetPlugin()
 
