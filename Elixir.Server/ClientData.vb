@@ -69,13 +69,13 @@ Friend NotInheritable Class ClientData
     ''' </summary>
     Friend Shared Function Load(instance As InstanceData) As ClientData
         Dim sess As New ObjectSession
-        Dim clnt As ClientData = sess.Load(Of ClientData)(instance.ParentID, 0)
-        If clnt IsNot Nothing Then
-            clnt.EntityID = instance.ParentID
-            clnt.EntityName = instance.ParentName
-            clnt.Lock = LockCache.Instance.GetLock(clnt.EntityID)
+        Dim client As ClientData = sess.Load(Of ClientData)(instance.ParentID, 0)
+        If client IsNot Nothing Then
+            client.EntityID = instance.ParentID
+            client.EntityName = instance.ParentName
+            client.Lock = LockCache.Instance.GetLock(client.EntityID)
         End If
-        Return clnt
+        Return client
     End Function
 
 #End Region

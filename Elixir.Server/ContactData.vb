@@ -60,7 +60,7 @@ Friend NotInheritable Class ContactData
     ''' at most one row. The id and name come from the entity row.
     ''' </summary>
     Friend Shared Function Load(contactID As Integer) As ContactData
-        Dim hql As String = <![CDATA[
+        Dim sql As String = <![CDATA[
 SELECT TOP 1 ent.[EntityID], ent.[Name]
 FROM [ext].[ClientContact] AS ext
 JOIN [dbo].[Entity] AS ent ON ent.[EntityID] = ext.[EntityID]
@@ -70,9 +70,9 @@ AND et.[CustomID] IN ('client.contact')
 AND ext.[EntityID] = :contact
 ORDER BY ent.[EntityID]
 ]]>.Value
-        Dim qRef As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(hql, False)
-        qRef.SetInt32("contact", contactID)
-        Dim items() As Object = qRef.UniqueResult(Of Object())
+        Dim query As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(sql, False)
+        query.SetInt32("contact", contactID)
+        Dim items() As Object = query.UniqueResult(Of Object())
         If items Is Nothing Then Return Nothing
         Dim id As Integer = items(0)
         Dim name As String = items(1)

@@ -33,7 +33,7 @@ Friend Module ElixirServer
     ''' type's column, or Nothing when there is none; the inverse of GetListItemCustomID.
     ''' </summary>
     Friend Function GetListItemID(entityType As String, column As String, customID As String) As Integer?
-        Dim hql As String = <![CDATA[
+        Dim sql As String = <![CDATA[
 SELECT TOP 1 item.[SelectionListItemID]
 FROM [dbo].[SelectionListItem] AS item
 JOIN [dbo].[SelectionList] AS list ON list.[SelectionListID] = item.[SelectionListID]
@@ -43,11 +43,11 @@ AND list.[ColumnID] = :column
 AND item.[CustomID] = :item
 ORDER BY item.[SelectionListItemID]
 ]]>.Value
-        Dim qRef As NHibernate.ISQLQuery = Jade.Data.CurrentSession.CreateSQLQuery(hql, False)
-        qRef.SetString("type", entityType)
-        qRef.SetString("column", column)
-        qRef.SetString("item", customID)
-        Dim value As Object = qRef.UniqueResult()
+        Dim query As NHibernate.ISQLQuery = Jade.Data.CurrentSession.CreateSQLQuery(sql, False)
+        query.SetString("type", entityType)
+        query.SetString("column", column)
+        query.SetString("item", customID)
+        Dim value As Object = query.UniqueResult()
         If value Is Nothing Then Return Nothing
         Return CInt(value)
     End Function

@@ -135,7 +135,7 @@ Friend NotInheritable Class EnvironmentData
     ''' duplicates.
     ''' </summary>
     Friend Shared Function Find(instance As InstanceData, edata As ElixirData) As EnvironmentData
-        Dim hql As String = <![CDATA[
+        Dim sql As String = <![CDATA[
 SELECT TOP 1 ent.[EntityID], ent.[Name]
 FROM [ext].[Environment] AS env
 JOIN [dbo].[Entity] AS ent ON ent.[EntityID] = env.[EntityID]
@@ -152,12 +152,12 @@ AND dbx.[FQDN] = :dbserver
 AND wsx.[FQDN] = :webserver
 ORDER BY ent.[EntityID]
 ]]>.Value
-        Dim qRef As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(hql, False)
-        qRef.SetInt32("instance", instance.EntityID)
-        qRef.SetString("dbname", edata.DatabaseName)
-        qRef.SetString("dbserver", edata.DatabaseHost)
-        qRef.SetString("webserver", edata.ServerHost)
-        Dim items() As Object = qRef.UniqueResult(Of Object())
+        Dim query As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(sql, False)
+        query.SetInt32("instance", instance.EntityID)
+        query.SetString("dbname", edata.DatabaseName)
+        query.SetString("dbserver", edata.DatabaseHost)
+        query.SetString("webserver", edata.ServerHost)
+        Dim items() As Object = query.UniqueResult(Of Object())
         If items Is Nothing Then Return Nothing
         Dim id As Integer = items(0)
         Dim name As String = items(1)

@@ -136,7 +136,7 @@ Friend NotInheritable Class InstanceData
     ''' instances match, and the lowest entity id wins if several do.
     ''' </summary>
     Friend Shared Function Find(instanceID As String) As InstanceData
-        Dim hql As String = <![CDATA[
+        Dim sql As String = <![CDATA[
 SELECT TOP 1 ent.[EntityID], ent.[Name],
     parent.[EntityID] AS [ParentID], parent.[Name] AS [ParentName]
 FROM [ext].[ProductInstance] AS ext
@@ -148,9 +148,9 @@ AND et.[CustomID] IN ('product.instance')
 AND ext.[InstanceID] = :instance
 ORDER BY ent.[EntityID]
 ]]>.Value
-        Dim qRef As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(hql, False)
-        qRef.SetString("instance", instanceID)
-        Dim items() As Object = qRef.UniqueResult(Of Object())
+        Dim query As NHibernate.ISQLQuery = CurrentSession.CreateSQLQuery(sql, False)
+        query.SetString("instance", instanceID)
+        Dim items() As Object = query.UniqueResult(Of Object())
         If items Is Nothing Then Return Nothing
         Dim id As Integer = items(0)
         Dim sess As New ObjectSession
@@ -208,7 +208,7 @@ ORDER BY ent.[EntityID]
     ''' extension fails to load.
     ''' </summary>
     Friend Iterator Function LoadLicenses() As IEnumerable(Of LicenseData)
-        Dim hql As String = <![CDATA[
+        Dim sql As String = <![CDATA[
 SELECT ent.[EntityID]
 FROM [ext].[ProductLicense] AS ext
 JOIN [dbo].[Entity] AS ent ON ent.[EntityID] = ext.[EntityID]
@@ -219,9 +219,9 @@ AND ent.[ParentID] = :instance
 AND ext.[Current] = 1
 ORDER BY ent.[EntityID]
 ]]>.Value
-        Dim qRef As NHibernate.IQuery = CurrentSession.CreateSQLQuery(hql, False)
-        qRef.SetInt32("instance", Me.EntityID)
-        For Each nID As Integer In qRef.List(Of Integer)()
+        Dim query As NHibernate.IQuery = CurrentSession.CreateSQLQuery(sql, False)
+        query.SetInt32("instance", Me.EntityID)
+        For Each nID As Integer In query.List(Of Integer)()
             Dim oData As LicenseData = LicenseData.Load(nID)
             If oData Is Nothing Then Continue For
             Yield oData

@@ -38,13 +38,13 @@ Friend NotInheritable Class PluginStatistics
     Dim src = CreateMap(plugins)  'new stuff
     Dim session = New ObjectSession()
     Dim extension = ElementWithCustomId(Of Ex.Extensions.Extension, Integer).Load(EXTENSION_ID)     '<-- this is the main extension
-    Dim ods = PluginStatistics.List(entID)        '<-- list of child extensions
+    Dim stored = PluginStatistics.List(entID)        '<-- list of child extensions
     ' Uses the same comparer as the map, so "Foo" and "foo" count as one name in both loops.
     Dim dst = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)  '<-- don't add same record twice
 
     Dim value As String
 
-    For Each d In ods
+    For Each d In stored
 
       value = Nothing
       If (Not src.TryGetValue(d.Name, value)) Then
@@ -69,15 +69,15 @@ Friend NotInheritable Class PluginStatistics
     Next
 
     For Each entry In src
-      Dim nm = entry.Key
-      If (dst.Contains(nm)) Then Continue For
+      Dim name = entry.Key
+      If (dst.Contains(name)) Then Continue For
 
-      Dim vr = entry.Value
-      If (Log.IsDebugEnabled) Then Log.DebugFormat("Adding {0} {1} ...", nm, vr)
+      Dim version = entry.Value
+      If (Log.IsDebugEnabled) Then Log.DebugFormat("Adding {0} {1} ...", name, version)
       Dim d = New PluginStatistics() With {
               .EntityID = entID,
-              .Name = nm,
-              .Version = vr
+              .Name = name,
+              .Version = version
           }
       ' New rows pass 0 where existing rows pass their RowID.
       session.Save(d, entID, 0)
@@ -108,7 +108,7 @@ Friend NotInheritable Class PluginStatistics
 
     ' Only entities with Status = 1 and type 'environment' are listed. For any other entity the
     ' list is empty, so Update adds every reported plugin.
-    Dim q1 = CurrentSession.CreateSQLQuery(<![CDATA[
+    Dim query = CurrentSession.CreateSQLQuery(<![CDATA[
 SELECT ext.[RowID], ext.[Name], ext.[Version]
 FROM [ext].[PluginStatistics] AS ext
 JOIN [dbo].[Entity] AS ent ON ent.[EntityID] = ext.[EntityID]
@@ -118,17 +118,17 @@ AND et.[CustomID] IN ('environment')
 AND ent.[EntityID] = :ent
 ORDER BY ext.[Name]
 ]]>.Value, False)
-    q1.SetInt32("ent", entID)
+    query.SetInt32("ent", entID)
 
     Dim results = New List(Of PluginStatistics)()
 
-    For Each r2 In q1.List(Of Object())()
+    For Each row In query.List(Of Object())()
 
       Dim dto = New PluginStatistics() With {
           .EntityID = entID,
-          .RowID = CInt(r2(0)),
-          .Name = CStr(r2(1)),
-          .Version = CStr(r2(2))
+          .RowID = CInt(row(0)),
+          .Name = CStr(row(1)),
+          .Version = CStr(row(2))
       }
       results.Add(dto)
     Next

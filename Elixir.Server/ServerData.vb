@@ -217,19 +217,19 @@ ORDER BY ent.[EntityID]
   Private Shared Function Load(q As IQuery) As ServerData
 
     'null result?
-    Dim ar = q.UniqueResult(Of Object())()
+    Dim items = q.UniqueResult(Of Object())()
     ' No matching row gives Nothing.
-    If (ar Is Nothing) Then Return Nothing
+    If (items Is Nothing) Then Return Nothing
 
-    Dim row As Integer = CInt(ar(0))
-    Dim name As String = CStr(ar(1))
+    Dim id As Integer = CInt(items(0))
+    Dim name As String = CStr(items(1))
 
     ' EntityID and EntityName carry no Column attribute, so they are filled from the query row
     ' rather than the extension load.
-    Dim server = New ObjectSession().Load(Of ServerData)(row, 0)
+    Dim server = New ObjectSession().Load(Of ServerData)(id, 0)
 
     If (server IsNot Nothing) Then
-      server.EntityID = row
+      server.EntityID = id
       server.EntityName = name
     End If
 

@@ -27,8 +27,8 @@ Friend NotInheritable Class StatisticsData
   Friend Shared Sub Update(env As EnvironmentData, src As Ex.Elixir.ElixirStatistics)
 
     'update the Environment name and use the stats app name
-    Dim e0 = PersistableBase(Of EntityBase, Integer).Load(env.EntityID)
-    e0.Name = src.ApplicationName
+    Dim entity = PersistableBase(Of EntityBase, Integer).Load(env.EntityID)
+    entity.Name = src.ApplicationName
 
     Dim st = Load(env.EntityID)
     st.PlatformVersion = src.PlatformVersion
