@@ -117,13 +117,13 @@ Friend NotInheritable Class EnvironmentData
             .EntityName = oEnv.Name,
             .DatabaseName = edata.DatabaseName
         }
-        oData.WebServerID = GetServerID(client, edata.ServerHost, "web.server")
+        oData.WebServerID = GetServerID(client, edata.ServerHost, ServerData.WEB_SERVER)
         ' When both hosts match, ignoring case, one server record serves both roles and no
         ' second server is looked up or created.
         If String.Equals(edata.ServerHost, edata.DatabaseHost, StringComparison.OrdinalIgnoreCase) Then
             oData.DatabaseServerID = oData.WebServerID
         Else
-            oData.DatabaseServerID = GetServerID(client, edata.DatabaseHost, "data.server")
+            oData.DatabaseServerID = GetServerID(client, edata.DatabaseHost, ServerData.DATA_SERVER)
         End If
         oData.Save()
         Return oData
